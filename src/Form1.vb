@@ -375,6 +375,7 @@ NoPathSoUseBackup:
         Dim InLine As String
         Dim infile As New System.IO.StreamReader(INIfilename)
         Dim outfile As New System.IO.StreamWriter(INIfilename & "2")
+        outfile.NewLine = ControlChars.CrLf
 
         While (Not (infile.EndOfStream))
             InLine = infile.ReadLine
