@@ -285,8 +285,8 @@ NoPathSoUseBackup:
         CFGfileContentPointer = 0
 
         ' The file is first copied through a StreamReader and StreamWriter into a file with "2"
-        ' appended. This re-encodes it as UTF-8 with CRLF line endings before the byte-wise reader
-        ' parses it.
+        ' appended. This re-encodes it in the ANSI code page that Chr in ReadLine uses, with CRLF
+        ' line endings, before the byte-wise reader parses it.
         ConvertINIfile(INIfilename)
         FileIn = FreeFile()
         FileOpen(FileIn, INIfilename & "2", OpenMode.Binary)
@@ -294,17 +294,17 @@ NoPathSoUseBackup:
             inputline = ReadLine(FileIn)
             LineLength = Len(inputline)
 
-            ' A line with neither '[' nor '=' is skipped, so it is not written back.
+            ' A line that is neither a section header nor holds '=' is skipped, so it is not written back.
             If LineIsWhitespace(inputline) = False Then
 
-                If Strings.Left(inputline, 1) = "[" Then
+                If Strings.Left(LTrim(inputline), 1) = "[" Then
                     'A new section has been declared
 
                     CFGfileSectionCount = CFGfileSectionCount + 1
-                    CFGfileSectionName(CFGfileSectionCount) = Mid(inputline, 2, LineLength - 2)
+                    CFGfileSectionName(CFGfileSectionCount) = Mid(LTrim(inputline), 2, Len(LTrim(inputline)) - 2)
                     CFGfileSectionLength(CFGfileSectionCount) = 0
 
-                Else
+                ElseIf InStr(inputline, "=") > 0 Then
 
                     KeyPointer = 0
                     EqFound = False
@@ -373,8 +373,9 @@ NoPathSoUseBackup:
     Private Sub ConvertINIfile(ByVal INIfilename As String)
 
         Dim InLine As String
-        Dim infile As New System.IO.StreamReader(INIfilename)
-        Dim outfile As New System.IO.StreamWriter(INIfilename & "2")
+        Dim AnsiCodePage As System.Text.Encoding = System.Text.Encoding.GetEncoding(System.Globalization.CultureInfo.CurrentCulture.TextInfo.ANSICodePage)
+        Dim infile As New System.IO.StreamReader(INIfilename, AnsiCodePage)
+        Dim outfile As New System.IO.StreamWriter(INIfilename & "2", False, AnsiCodePage)
         outfile.NewLine = ControlChars.CrLf
 
         While (Not (infile.EndOfStream))

@@ -10,7 +10,8 @@ Public Class JobTests
     Private ReadOnly SceneryCfg As String = Path.Combine(Folder, "scenery.cfg")
 
     ' The stray lines and the pair before the first section are dropped, trailing spaces are cut,
-    ' [Empty] keeps its header only, [Cache.050] is no area but its Layer counts.
+    ' [Empty] keeps its header only, [Cache.050] is no area but its Layer counts. The file is saved
+    ' in a single-byte code page, and its é must come back as the same byte.
     Private Const Original As String = "junk
 stray=1
 [General]
@@ -20,7 +21,7 @@ Title=Default Terrain
 Layer=1
 [Empty]
 [Area.010]
-Title=Addon
+Title=Café Addon
 Layer=3
 [Cache.050]
 Layer=7
@@ -34,7 +35,7 @@ Layer=1
 
 [Empty]
 [Area.010]
-Title=Addon
+Title=Café Addon
 Layer=3
 
 [Cache.050]
@@ -59,7 +60,7 @@ Required=FALSE
 "
 
     Public Sub New()
-        File.WriteAllText(SceneryCfg, Original.Replace(vbLf, vbCrLf))
+        File.WriteAllText(SceneryCfg, Original.Replace(vbLf, vbCrLf), Text.Encoding.Latin1)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -88,7 +89,7 @@ Required=FALSE
 
     ' Written with CRLF, in the order given; * stands for any text.
     Private Sub AssertSceneryCfg(Pattern As String)
-        Dim Actual = File.ReadAllText(SceneryCfg)
+        Dim Actual = File.ReadAllText(SceneryCfg, Text.Encoding.Latin1)
         Assert.True(Actual Like Pattern.Replace("[", "[[]").Replace(vbLf, vbCrLf), Actual)
     End Sub
 
@@ -116,13 +117,13 @@ Required=FALSE
     Public Sub UninstallAnsweredYesRemovesBothAreas()
         Run(Folder & " I#D:\Addons")
         Run(Folder & " X#D:\Addons", "Config Tool$")
-        Assert.Equal(Kept.Replace(vbLf, vbCrLf), File.ReadAllText(SceneryCfg))
+        Assert.Equal(Kept.Replace(vbLf, vbCrLf), File.ReadAllText(SceneryCfg, Text.Encoding.Latin1))
     End Sub
 
     <Fact>
     Public Sub NoArgumentShowsTheErrorAndChangesNothing()
         Run(Nothing, " - Error$")
-        Assert.Equal(Original.Replace(vbLf, vbCrLf), File.ReadAllText(SceneryCfg))
+        Assert.Equal(Original.Replace(vbLf, vbCrLf), File.ReadAllText(SceneryCfg, Text.Encoding.Latin1))
         Assert.Single(Directory.GetFiles(Folder))
     End Sub
 
