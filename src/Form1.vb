@@ -29,7 +29,7 @@ Public Class Form1
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
         Dim Installing, ScenConfigWasNotFound As Boolean
         Dim CommandChar As String
-        Dim CommandCharPos As Integer
+        Dim HashPos As Integer
         Dim OutMessage(5) As String
 
         Abort = False
@@ -38,7 +38,7 @@ Public Class Form1
         If Command() = "" Then
             MessageBox.Show("Path to the SCENERY.CFG file was not specified, so the Scenery Library could not be updated. Please enable this scenery area manually in the flight simulator's Scenery Library. See the licence file for details of the scenery areas required.", "Pridavia Config Tool - Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Abort = True
-            GoTo NoPathSoUseBackup
+            GoTo NoPath
         End If
         InputParamString = Command()
         ' Command() is expected to be wrapped in one pair of quotes, which are stripped here.
@@ -50,15 +50,15 @@ Public Class Form1
         ' before it is the command, the character before that is a separator, and everything after
         ' it is the install path.
         For I = 1 To Len(InputParamString)
-            If Mid(InputParamString, I, 1) = "#" Then CommandCharPos = I
+            If Mid(InputParamString, I, 1) = "#" Then HashPos = I
         Next
         ' Using the example, '#' is at position 8, so PathToFile is "C:\FS", CommandChar is "I"
         ' and InstallPath is "D:\Add".
-        PathToFile = Strings.Left(InputParamString, CommandCharPos - 3)
+        PathToFile = Strings.Left(InputParamString, HashPos - 3)
 
-        CommandChar = Mid(InputParamString, CommandCharPos - 1, 1)
+        CommandChar = Mid(InputParamString, HashPos - 1, 1)
 
-        InstallPath = Strings.Right(InputParamString, Len(InputParamString) - CommandCharPos)
+        InstallPath = Strings.Right(InputParamString, Len(InputParamString) - HashPos)
 
         If Testing = True Then MessageBox.Show("==" & PathToFile & "==", "Pridavia Config Tool", MessageBoxButtons.OK, MessageBoxIcon.Information)
         If Testing = True Then MessageBox.Show("==" & InstallPath & "==", "Pridavia Config Tool", MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -84,7 +84,7 @@ Public Class Form1
             If Testing = True Then MsgBox("TESTER INFO - read " & SceneryPathName)
         End If
 
-NoPathSoUseBackup:
+NoPath:
 
         If Abort = False Then
 
