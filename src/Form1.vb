@@ -27,10 +27,9 @@ Public Class Form1
 
 
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
-        Dim Installing, ScenConfigWasNotFound As Boolean
+        Dim Installing As Boolean
         Dim CommandChar As String
         Dim HashPos As Integer
-        Dim OutMessage(5) As String
 
         Abort = False
         Testing = False
